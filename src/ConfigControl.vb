@@ -14,8 +14,9 @@ Public Class ConfigControl
 
         udp = New UdpClient
         Dim sendBytes As Byte() = Encoding.Unicode.GetBytes("<packet><command>FindServer</command></packet>")
-        ' The request is UTF-16 text sent to every host on the local network.
-        udp.Send(sendBytes, sendBytes.Length, "255.255.255.255", 21059)
+        ' The request is UTF-16 text sent to the configured detect address, by default every host on
+        ' the local network.
+        udp.Send(sendBytes, sendBytes.Length, m_Config.Value("DetectAddress", "255.255.255.255"), 21059)
         ' The wait runs on a pool thread so the panel stays responsive if no server answers.
         Threading.ThreadPool.QueueUserWorkItem(New Threading.WaitCallback(AddressOf Udp_Async), Nothing) 'This just tells it which method to use to create the thread.
         Exit Sub

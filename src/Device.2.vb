@@ -4,9 +4,6 @@ Imports UCClient.Interfaces
 Partial Public Class Device
   Implements IDevice, IDeviceAll
 
-  Public Event DeviceEvent As IDevice.DeviceEventEventHandler _
-      Implements IDevice.DeviceEvent
-
   Private Sub PostConnectionEvent(ByVal HostId As String, ByVal sState As String, Optional ByVal Vars As dbPacket = Nothing)
     On Error GoTo ErrorHandler
 

@@ -6,8 +6,6 @@ Partial Public Class Device
   Protected WithEvents m_Device As Entity
   Protected Friend WithEvents m_Session As Session
 
-  Public Event PeerEvent As Interfaces.IDevicePeers.PeerEventEventHandler Implements Interfaces.IDevicePeers.PeerEvent
-
   '------------------------------------------------------------------------------------------------------
   Private Sub PostPeerEvent(sId As String, sShortName As String, sName As String, sState As String, Optional Vars As dbPacket = Nothing)
     On Error GoTo eh

@@ -335,8 +335,9 @@ Final:
             Case "ICON"
                 If UCase(sState) = "CONTACT" Then
                     Icon = "Contact16"
+                Else
+                    Icon = "telephone_ico"
                 End If
-                Icon = "telephone_ico"
             Case "ICON16"
                 Icon = "telephone16"
             Case "ACTIONPICTURE"

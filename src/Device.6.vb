@@ -9,7 +9,7 @@ Partial Public Class Device
 
 
 
-    Public Function MakeCall(ByVal sNumber As String, Optional ByVal sCustom As String = "") As dbResult
+    Public Function MakeCall(ByVal sNumber As String, Optional ByVal sCustom As String = "") As dbResult Implements Interfaces.IDeviceTelephony.MakeCall
         On Error GoTo localError
 
         ' When a telephony device is attached, it handles the call and none of the checks below
@@ -269,7 +269,7 @@ localError:
         DealError(Err.Description + " @ Deflect(" + Number + ")")
         Resume Next
     End Function
-    Public Function SetupTransfer(ByVal ConnectionId As String, ByVal Number As String) As dbResult
+    Public Function SetupTransfer(ByVal ConnectionId As String, ByVal Number As String) As dbResult Implements Interfaces.IDeviceTelephony.SetupTransfer
         On Error GoTo localError
 
         If Len(ConnectionId) = 0 Then

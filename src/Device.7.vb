@@ -175,7 +175,7 @@ ParseEvent:
 					PostEvent("MESSAGEREMOVE", xPacket)
 				Else
 				Select Case UCase(xPacket.Value("Values\ClassType").ToString)
-					Case "MP"	 ' Message Request (Peer Request)
+					Case "MR"	 ' Message Request (Peer Request)
 						xPacket.Value("Values\Message") = xPacket.Value("Values\Body")
 						PostEvent("PEERREQUEST", xPacket.SubPacket("Values"))
 					Case "MA"

@@ -486,9 +486,6 @@ HandleErr:
     Resume Next
   End Function
 
-  'Video Events
-  Public Event VideoEvent As IDeviceVideo.VideoEventEventHandler Implements IDeviceVideo.VideoEvent
-
 
   Public Function BeginVideo(ConnectionId As String) As dbResult Implements IDeviceVideo.BeginVideo
     Return New dbResult("FAILURE", "COMMANDNOTSUPPORTED")
@@ -519,7 +516,7 @@ HandleErr:
   Public Function GetPeers() As dbPacket Implements IDeviceAll.GetPeers
     Return GetPeers(Nothing)
   End Function
-  Public Function GetPicture(sPicture As String) As Drawing.Image Implements IDevice.GetPicture
+  Public Overloads Function GetPicture(sPicture As String) As Drawing.Image Implements IDevice.GetPicture
 
     Return GetPicture(sPicture, "")
 
