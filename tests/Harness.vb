@@ -70,14 +70,21 @@ Public Class Harness
 
     ''' <summary>
     ''' Drives the form of that type name from a timer once it shows: each tick runs the current
-    ''' step, and a step that gives True hands on to the next.
+    ''' step, and a step that gives True hands on to the next. A form still open after ten
+    ''' seconds is closed, so a step that never comes true fails its test rather than hangs it.
     ''' </summary>
     Public Shared Sub Drive(ByVal sForm As String, ByVal ParamArray Steps() As Func(Of Form, Boolean))
         Dim iStep As Integer = 0
+        Dim Until As Date = Now.AddSeconds(10)
         Dim Tick As New Timer With {.Interval = 50}
         AddHandler Tick.Tick, Sub()
                                   Dim f As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(o) o.GetType.Name = sForm AndAlso o.Visible)
                                   If f Is Nothing Then Exit Sub
+                                  If Now > Until Then
+                                      Tick.Stop()
+                                      f.Close()
+                                      Exit Sub
+                                  End If
                                   If Steps(iStep)(f) Then iStep += 1
                                   If iStep = Steps.Length Then Tick.Stop()
                               End Sub
