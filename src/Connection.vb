@@ -11,7 +11,7 @@ Public Class Connection
 
     Public Sub New(ByVal Vars As dbPacket)
         MyBase.New("Connection")
-        Merge(Vars)
+        CopyFrom(Vars)
     End Sub
 
     Public Property HostId() As String

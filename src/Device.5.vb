@@ -34,9 +34,9 @@ Partial Public Class Device
 				res.Value("Page1\Name", Nothing) = "Configuration"
 				Return res
 			Case "CONFIGURATION1"
-				Return New ConfigControl
+				Return New ConfigControl With {.m_Device = Me}
 			Case "CONFIGURATIONCONTROL"
-				Return New ConfigControl
+				Return New ConfigControl With {.m_Device = Me}
 			Case "SETTINGS"
 				Dim res As UCClient.dbPacket = New UCClient.dbPacket("Settings")
 				res.Append(New UCClient.dbPacket("Input", "L=30||40||-70||20,Label=Number:,Name=Device,Value=" & m_Config.Value("Device", Nothing)))

@@ -170,6 +170,7 @@ Public Class CallTests
             Assert.Null(d.GetConnection(0))
             Assert.Null(d.GetConnection(3))
             Assert.Equal("HELD", d.GetConnection(First).State)
+            Assert.Equal("Unhold;Make call", Harness.Actions(d.GetConnection(First)))
             Assert.Null(d.GetConnection("nosuch"))
             ' An undashed GUID finds the connection stored with dashes.
             Assert.Equal(Second, d.GetConnection(Second.Replace("-", "")).Id)
