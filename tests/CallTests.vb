@@ -1,10 +1,6 @@
 ''' <summary>Placing and controlling calls through devUC.Device on the server stand-in's PBX.</summary>
 Public Class CallTests
 
-    Private Shared Function Ben() As Harness
-        Return New Harness("Server=localhost,User=ben,Password=secret,Device=201", bLoadData:=False)
-    End Function
-
     <Fact>
     Public Sub MakeCallGivesItsIdAPendingEventAndAnUpdateWithActions()
         Using h As New Harness
@@ -25,7 +21,7 @@ Public Class CallTests
 
     <Fact>
     Public Sub IncomingCallRingsIsAnsweredOrDeflected()
-        Using h As New Harness, b As Harness = Ben()
+        Using h As New Harness, b As Harness = Harness.Ben()
             b.Dial("200")
             Dim Ringing As dbPacket = h.Named("CONNECTIONUPDATE").Last()
             Assert.Equal("RINGING", Ringing.Value("State"))
@@ -46,7 +42,7 @@ Public Class CallTests
 
     <Fact>
     Public Sub RingingDevicesShowAnotherDevicesCallWhoseAnswerDeflectsItHere()
-        Using h As New Harness("Server=localhost,User=anna,Password=secret,Device=200,RingingDevices=202"), b As Harness = Ben()
+        Using h As New Harness("Server=localhost,User=anna,Password=secret,Device=200,RingingDevices=202"), b As Harness = Harness.Ben()
             b.Dial("202")
             Dim Other As dbPacket = h.Named("CONNECTIONUPDATE").Last()
             Assert.Equal("RINGING", Other.Value("State"))
@@ -84,7 +80,7 @@ Public Class CallTests
 
     <Fact>
     Public Sub ConsultThenCompleteOrCancel()
-        Using h As New Harness, b As Harness = Ben()
+        Using h As New Harness, b As Harness = Harness.Ben()
             Dim Id As String = h.Dial("0891234567")
             h.Device.ConnectionCommand("Consult(ConnectionId=" & Id & ")", "201")
             Assert.Equal("HELDXFER", h.LastUpdate(Id).Value("State"))
@@ -109,7 +105,7 @@ Public Class CallTests
 
     <Fact>
     Public Sub BlindVoicemailAndConferenceMoveOrJoinTheCall()
-        Using h As New Harness, b As Harness = Ben()
+        Using h As New Harness, b As Harness = Harness.Ben()
             Dim Id As String = h.Dial("0891234567")
             h.Device.TransferBlind(Id, "201")
             Assert.Equal(0, h.Device.ConnectionsCount)
@@ -132,7 +128,7 @@ Public Class CallTests
 
     <Fact>
     Public Sub PickupBringsAnotherDevicesCallAndFeatureIsSent()
-        Using h As New Harness, b As Harness = Ben()
+        Using h As New Harness, b As Harness = Harness.Ben()
             b.Dial("202")
             h.Device.Pickup("202")
             Assert.Equal("CONNECTED", h.Named("CONNECTIONUPDATE").Last().Value("State"))

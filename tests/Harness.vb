@@ -27,6 +27,11 @@ Public Class Harness
         LoadResult = Device.Load()
     End Sub
 
+    ''' <summary>Device 201 on ben's own session, beside a device already loaded.</summary>
+    Public Shared Function Ben() As Harness
+        Return New Harness("Server=localhost,User=ben,Password=secret,Device=201", bLoadData:=False)
+    End Function
+
     Public Shared Function Connect(ByVal sUser As String) As Session
         Dim s As New Session
         Assert.True(s.AutoConnect("localhost", "Tests", sUser, "secret", "Client").Success)

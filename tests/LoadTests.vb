@@ -124,7 +124,7 @@ Public Class LoadTests
 
     <Fact>
     Public Sub TelephonyDeviceTakesMakeCallOver()
-        Using h As New Harness, Other As New Harness("Server=localhost,User=ben,Password=secret,Device=201", bLoadData:=False)
+        Using h As New Harness, Other As Harness = Harness.Ben()
             h.Device.SetProperty("TELEPHONYDEVICE", Other.Device)
             Dim Id As String = h.Dial("0891234567")
             Assert.Equal("CONNECTED", Other.LastUpdate(Id).Value("State"))

@@ -45,7 +45,7 @@ Public Class RuleTests
 
     <Fact>
     Public Sub ConnectionNumberIsTheCallersWhileRingingAndTheCalledOtherwise()
-        Using h As New Harness, b As New Harness("Server=localhost,User=ben,Password=secret,Device=201", bLoadData:=False)
+        Using h As New Harness, b As Harness = Harness.Ben()
             Dim Out As String = h.Dial("0891234567")
             h.Device.Save("CONNECTION", Out, New dbValues("Number=555"))
             Assert.Equal("555", h.LastUpdate(Out).Value("Call\CalledTel"))
