@@ -383,10 +383,7 @@ Namespace UCClient
     Public Class dbFields
         Inherits dbPacket
         Public Sub New(ByVal sFields As String)
-            MyBase.New("Fields")
-            For Each sField As String In sFields.Split(","c)
-                If Len(Trim(sField)) > 0 Then Add(Trim(sField), "")
-            Next
+            MyBase.New("Fields", sFields)
         End Sub
     End Class
 
@@ -415,10 +412,7 @@ Namespace UCClient
     Public Class dbEvents
         Inherits dbPacket
         Public Sub New(ByVal sEvents As String)
-            MyBase.New("Events")
-            For Each sEvent As String In sEvents.Split(","c)
-                If Len(Trim(sEvent)) > 0 Then Add(Trim(sEvent), "")
-            Next
+            MyBase.New("Events", sEvents)
         End Sub
     End Class
 
