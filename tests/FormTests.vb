@@ -116,19 +116,22 @@ Public Class FormTests
             Assert.Equal("Dora Klein", Created.Value("Contact"))
             Assert.Equal("10000000-1000-1000-1000-100000000c03", Created.Value("DirectoryId"))
 
-            h.Device.DoAction("SHOWCONTACT", "C1")
-            Harness.Find(Of TextBox)(Card(), "txtWeb").Text = "acme.example"
+            ' A card read through the CONTACT lookup is saved and deleted through COMPANY.
+            h.Device.DoAction("SHOWCONTACT", "K1")
+            Harness.Find(Of TextBox)(Card(), "txtNotes").Text = "Call after 10"
             Harness.Find(Of Button)(Card(), "btnSave").PerformClick()
-            Assert.Equal("C1", h.Named("CONTACTUPDATE").Last().Id)
-            Assert.Equal("acme.example", h.Device.Search("COMPANY", New dbPacket("Filter", "Who=Acme")).FirstEntity.Value("Web"))
-
-            h.Device.DoAction("SHOWCONTACT", Created.Id)
+            Assert.Equal("K1", h.Named("CONTACTUPDATE").Last().Id)
+            h.Device.DoAction("SHOWCONTACT", "K1")
+            Assert.Equal("Call after 10", TextOf(Card(), "txtNotes"))
             Harness.Drive("MessageBoxForm", Function(f)
                                                 f.Controls.OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "Yes").PerformClick()
                                                 Return True
                                             End Function)
             Harness.Find(Of Button)(Card(), "btnDelete").PerformClick()
-            Assert.Equal(Created.Id, h.Named("CONTACTREMOVE").Single().Id)
+            Assert.Equal("K1", h.Named("CONTACTREMOVE").Single().Id)
+            h.Device.DoAction("SHOWCONTACT", "K1")
+            Assert.Equal("#Deleted", TextOf(Card(), "txtName"))
+            Card().Close()
         End Using
     End Sub
 

@@ -109,6 +109,7 @@ Public Class LoadTests
             Assert.Equal("de", CType(d.GetProperty("LOCATION"), dbPacket).Value("Country\CountryCode"))
             Assert.Equal("127.0.0.1", d.GetProperty("EQUIPMENT.IP"))
             Assert.Equal("pbx.abc.test", d.GetProperty("EQUIPMENT.DOMAIN"))
+            Assert.Equal("127.0.0.1", d.GetProperty("EQUIPMENT.PUBLICIP"))
             Assert.Equal("AVAILABLE", d.GetProperty("AVAILABILITY"))
             Assert.Equal("", d.GetProperty("LICENSE"))
 
@@ -119,6 +120,11 @@ Public Class LoadTests
             Assert.Equal("BUSY", User.Value("Availability"))
             Assert.Equal(#12/24/2026 5:00:00 PM#, User.Value("AvailabilityUntil", Date.MinValue))
             Assert.Equal("At lunch", d.GetProperty("ABSENCETEXT"))
+        End Using
+        ' An equipment with only an IP gives it for the domain and the public IP.
+        Using h As New Harness("Server=localhost,User=anna,Password=secret,Device=xyz-205", bLoadData:=False)
+            Assert.Equal("127.0.0.2", h.Device.GetProperty("EQUIPMENT.DOMAIN"))
+            Assert.Equal("127.0.0.2", h.Device.GetProperty("EQUIPMENT.PUBLICIP"))
         End Using
     End Sub
 

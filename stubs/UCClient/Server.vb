@@ -119,6 +119,8 @@ Namespace UCClient
 #Region "Tables and rows"
         Friend Shared Function Table(ByVal sTable As String, Optional ByVal bCreate As Boolean = False) As dbPacket
             If Data Is Nothing OrElse Len(sTable) = 0 Then Return Nothing
+            ' CONTACT is the server's lookup over the COMPANY rows.
+            If Eq(sTable, "CONTACT") Then sTable = "COMPANY"
             Dim t As dbPacket = Data.SubPacket(sTable, False)
             If t.Valid Then Return t
             If bCreate Then Return Data.SubPacket(UCase(sTable), True)

@@ -206,11 +206,13 @@ Namespace UCClient
                                                             .Fields = Server.NormFields(Fields), .Tag = Tag}
                            If Events IsNot Nothing Then m.Events = Events.SubPackets.Select(Function(e) e.Name).ToList()
                            Dim i As Integer = Monitors.FindIndex(Function(x) Server.Eq(x.Id, sMonitorId))
+                           Dim Replaced As ServerMonitor = If(i >= 0, Monitors(i), Nothing)
                            If i >= 0 Then Monitors(i) = m Else Monitors.Add(m)
                            Dim r As New dbResult("SUCCESS")
                            Dim Rows As List(Of dbPacket) = Server.Match(sTable, m.Filter)
                            If Options IsNot Nothing AndAlso IsTrue(Options.Value("InitialValues")) Then
-                               For Each Row In Rows
+                               ' A re-issued monitor gives only the rows the one it replaces did not cover.
+                               For Each Row In Rows.Where(Function(x) Replaced Is Nothing OrElse Not Server.Eq(Replaced.Table, sTable) OrElse Not Server.Test(x, Replaced.Filter))
                                    Server.Post(ev, Me, m, "INITIAL", Server.MonitorPacket(Row, m, "INITIAL", ""))
                                Next
                            End If

@@ -163,6 +163,12 @@ Namespace UCClient
                 Return AsType(e.InnerText, DefaultValue)
             End Get
             Set(ByVal NewValue As Object)
+                ' Written with a Nothing default, an empty value (as a missing one reads) stays missing.
+                If DefaultValue Is Nothing AndAlso Len(ToText(NewValue)) = 0 Then
+                    Dim e As XmlElement = Locate(sPath, False)
+                    If e IsNot Nothing AndAlso IsLeaf(e) Then e.ParentNode.RemoveChild(e)
+                    Exit Property
+                End If
                 Value(sPath) = NewValue
             End Set
         End Property
