@@ -65,7 +65,7 @@ Public Class Host
         Try
             Dim Result As Object = CallByName(m_Device, Parts(0), CallType.Method, Args)
             If TypeOf Result Is dbResult Then Result = DirectCast(Result, dbResult).Packet
-            Print("RESULT " & If(TypeOf Result Is dbPacket, DirectCast(Result, dbPacket).OuterXml, CStr(If(Result, "~"))))
+            Print("RESULT " & If(TypeOf Result Is dbPacket, DirectCast(Result, dbPacket).OuterXml, If(Result, "~").ToString()))
         Catch ex As Exception
             Print("ERROR " & If(ex.InnerException, ex).Message)
         End Try

@@ -430,7 +430,8 @@ HandleErr:
       Case "UNHOLD" : Unhold(sConnectionId)
       Case "COMPLETE" : TransferComplete(sHeldConnectionId, sConnectionId)
       Case "CANCEL" : TransferCancel(sHeldConnectionId, sConnectionId)
-      Case "SENDDTMF" : SendDTMF(sConnectionId, sDestination)
+      Case "CONFERENCE" : ConferenceComplete(sHeldConnectionId, sConnectionId)
+      Case "SENDDTMF", "SENDDIGITS" : SendDTMF(sConnectionId, sDestination)
       Case "RECORDSUSPEND" : RecordSuspend(sConnectionId)
       Case "RECORDRESUME" : RecordResume(sConnectionId)
     End Select

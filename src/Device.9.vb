@@ -110,10 +110,12 @@ ErrorHandler:
             fFilter.Value("ClassType") = "MC"
             fFilter.Value("UserId") = sFirstUser
             fFilter.Value("ThreadChatId") = sThreadId
+            m_Session.dbSet("CHAT", fFilter, oValues, New dbOptions("CanCreate"))
             fFilter = New dbFilter
             fFilter.Value("ClassType") = "MC"
             fFilter.Value("UserId") = sSecondUser
             fFilter.Value("ThreadChatId") = sThreadId
+            m_Session.dbSet("CHAT", fFilter, oValues, New dbOptions("CanCreate"))
             oResult.Packet.Value("ThreadChatId") = sThreadId
         End If
         Return oResult

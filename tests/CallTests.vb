@@ -66,7 +66,10 @@ Public Class CallTests
             Assert.Equal("NOENTITY", h.Device.Hold("other").Value("ErrorCode"))
             h.Device.Unhold(Id)
             Assert.Equal("CONNECTED", h.LastUpdate(Id).Value("State"))
-            For Each Result As dbResult In {h.Device.SendDTMF(Id, "12#"), h.Device.RecordSuspend(Id), h.Device.RecordResume(Id)}
+            Dim iSent As Integer = h.Pendings.Count
+            h.Device.ConnectionCommand(Harness.Action(h.LastUpdate(Id), "Send digits"), "12#")
+            Assert.Equal(iSent + 1, h.Pendings.Count)
+            For Each Result As dbResult In {h.Device.RecordSuspend(Id), h.Device.RecordResume(Id)}
                 Assert.True(Result.Pending)
             Next
             Assert.True(h.Pendings.All(Function(p) p.Success))
@@ -119,7 +122,7 @@ Public Class CallTests
             h.Device.SetupConference(Id, "0891234560")
             Dim Consult As String = h.Named("CONNECTIONUPDATE").Last(Function(e) e.Id <> Id).Id
             Assert.Equal(Id, h.Device.GetHeldConnectionId(Consult))
-            h.Device.ConferenceComplete(Id, Consult)
+            h.Device.ConnectionCommand(Harness.Action(h.LastUpdate(Consult), "Conference"), "")
             Assert.Equal("CONFERENCED", h.LastUpdate(Id).Value("State"))
             Assert.Equal("CONFERENCED", h.LastUpdate(Consult).Value("State"))
             Assert.Equal("NODESTINATION", h.Device.TransferVM(Id, "").Value("ErrorCode"))

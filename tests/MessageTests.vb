@@ -118,6 +118,14 @@ Public Class MessageTests
             Assert.Equal(2, Thread.Packet.SubPacket("Participants").Count)
             Assert.Equal("Go live", b.Device.GetThreads3("", 10, 1).FirstEntity.Value("ThreadChat\Body"))
 
+            ' A new thread joins the chat monitor without the old rows arriving again.
+            Dim U As String = a.Device.CreateUserThread3("ben", "").Value("ThreadChatId")
+            Harness.WaitFor(Function() b.Named("CHATNEW").Any(Function(e) e.Value("ThreadChatId") = U))
+            a.Device.SendMessage3(U, "Hello ben", "")
+            Harness.WaitFor(Function() b.Named("CHATUPDATE").Any(Function(e) e.Value("Body") = "Hello ben"))
+            Threading.Thread.Sleep(100)
+            Assert.Single(b.Named("CHATUPDATE").Where(Function(e) e.Value("Body") = "Hi all"))
+
             a.Device.RemoveThread3(T, "User:U2")
             Assert.Contains(b.Named("CHATUPDATE"), Function(e) e.Value("Cause") = "PREVIOUSMEMBER")
         End Using
@@ -135,6 +143,8 @@ Public Class MessageTests
             Dim UserId As String = ""
             Dim T As String = a.Device.CreateUserThread3("ben", UserId).Value("ThreadChatId")
             Assert.Equal("U2", UserId)
+            Harness.WaitFor(Function() a.Named("CHATNEW").Any(Function(e) e.Value("Cause") = "NEWUSERTHREAD"))
+            Assert.Equal(2, a.Device.GetThread3(T).Packet.SubPacket("Participants").Count)
             Assert.Equal(T, a.Device.CreateUserThread3("", UserId).Value("ThreadChatId"))
             Dim Copy As String = a.Device.CreateThreadFromAnother3("Copy", "", Old).Value("ThreadChatId")
             Assert.NotEqual(Old, Copy)
