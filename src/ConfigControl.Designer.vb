@@ -9,6 +9,7 @@ Partial Class ConfigControl
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
             End If
+            If disposing AndAlso udp IsNot Nothing Then udp.Close()
         Finally
             MyBase.Dispose(disposing)
         End Try

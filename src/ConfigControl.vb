@@ -12,6 +12,8 @@ Public Class ConfigControl
     Private Sub setServerDetect_Click(sender As Object, e As EventArgs) Handles setServerDetect.Click
         On Error GoTo ErrHandler
 
+        ' A socket still waiting from an earlier click is closed, which ends its wait.
+        If udp IsNot Nothing Then udp.Close()
         udp = New UdpClient
         Dim sendBytes As Byte() = Encoding.Unicode.GetBytes("<packet><command>FindServer</command></packet>")
         ' The request is UTF-16 text sent to the configured detect address, by default every host on

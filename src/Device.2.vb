@@ -56,7 +56,7 @@ Partial Public Class Device
       Vars.Value("Number") = ""
     End If
 
-    SyncLock Connections.SyncRoot
+    SyncLock syncConnections
       If Len(HostId) > 0 Then
         Dim EmptyConnectionNo As Integer = 0
 
@@ -101,10 +101,10 @@ ContinueConnection:
             Else
               ReDim Preserve Connections(I)
               Connections(I) = New Connection
-              Connections(I).Value("Start") = Now.ToUniversalTime
-              ' A new call counts as missed until it reaches CONNECTED.
-              Connections(I).Value("Missed") = "1"
             End If
+            Connections(I).Value("Start") = Now.ToUniversalTime
+            ' A new call counts as missed until it reaches CONNECTED.
+            Connections(I).Value("Missed") = "1"
             If Len(Connections(I).Value("Id")) = 0 Then
               Connections(I).Value("Id") = GetGuid(False)
             End If
@@ -191,6 +191,8 @@ ContinueConnection:
         If sState = "CONNECTED" Then
           Connections(I).Value("Missed") = "0"
           Connections(I).Value("Call\Missed") = "0"
+          Vars.Value("Missed") = "0"
+          Vars.Value("Call\Missed") = "0"
         End If
       Else
         Vars.Value("State") = Connections(I).Value("State")

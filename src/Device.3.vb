@@ -63,7 +63,7 @@ eh:
     Dim sRinging As String = ""
     Dim sShouldBeActive As String = ""
     Dim sConnected As String = ""
-    SyncLock Connections.SyncRoot
+    SyncLock syncConnections
       For Each oConn In Connections
         If oConn Is Nothing Then Continue For
         Select Case oConn.State
@@ -183,7 +183,7 @@ eh:
   Public Function GetConnectionValue(ConnId As String, sValueName As String) As String
     On Error GoTo eh
 
-    SyncLock Connections.SyncRoot
+    SyncLock syncConnections
       For Each oConn As Connection In Connections
         If oConn IsNot Nothing AndAlso oConn.Id = ConnId Then
           Return CStr(oConn.Value(sValueName))
@@ -201,7 +201,7 @@ eh:
   Public Sub SetConnectionValue(ConnId As String, sValueName As String, sValue As String)
     On Error GoTo eh
 
-    SyncLock Connections.SyncRoot
+    SyncLock syncConnections
       For Each oConn As Connection In Connections
         If oConn IsNot Nothing AndAlso oConn.Id = ConnId Then
           oConn.Value(sValueName) = sValue

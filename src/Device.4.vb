@@ -267,6 +267,7 @@ Final:
                         Result = m_Session.dbMonitor("MESSAGE", "UC-MESSAGES:" & m_Device.Id, Filter, Nothing, New dbFields("All,Folder.All,CreateUser.ShortName,CreateUser.Name"), New dbOptions("InitialValues"))
                         If Result.Success = False Then
                             m_Ready = False
+                            m_Error = "Message monitor failed"
                             AppendLog("Message monitor failed", "")
                         End If
                     End If
@@ -301,6 +302,13 @@ Final:
         m_Ready = False
 
         If m_Device Is Nothing = False Then
+            ' The host's session stays open, so this device's monitors on it are ended here.
+            If m_ExternalSession Then
+                For Each sMonitor As String In {"UC-CONN:", "UC-RING:", "UC-COMPLETE:", "UC-MESSAGES:"}
+                    m_Session.dbMonitorEnd(sMonitor & m_Device.Id)
+                Next
+                If m_SupportsChat Then m_Session.dbMonitorEnd("UC-THREADS") : m_Session.dbMonitorEnd("UC-CHAT")
+            End If
             m_Device.Dispose()
             m_Device = Nothing
         End If

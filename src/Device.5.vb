@@ -100,8 +100,8 @@ Partial Public Class Device
 				Return m_Log
 			Case "CONNECTIONS"
 				Dim res As UCClient.dbPacket = New UCClient.dbPacket("Connections")
-				' Connections are read under the array's SyncRoot while they are cloned.
-				SyncLock Me.Connections.SyncRoot
+				' Connections are read under syncConnections while they are cloned.
+				SyncLock Me.syncConnections
 					Dim p As UCClient.dbPacket
 					For Each c As Connection In Me.Connections
 						' Empty slots and connections without an Id are skipped.

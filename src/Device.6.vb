@@ -569,7 +569,8 @@ localError:
 
 localError:
         DealError(Err.Description & " @ SendCommand")
-        Resume Next
+        ' A command that could not be sent gets no reply, so it is reported as failed, not pending.
+        Return New dbResult("FAILURE", "UNDERLYING")
     End Function
 #End Region
 
@@ -594,6 +595,7 @@ localError:
         End If
 
         dlg.ShowDialog()
+        dlg.Dispose()
 
         Return New dbResult("SUCCESS", ConfigTemp)
 

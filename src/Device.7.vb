@@ -132,6 +132,7 @@ ParseEvent:
 							' The monitor is reissued with the remaining chats, or ended when none
 							' remain.
 							If xTemp2.Value("UserId") = m_Session.User.Id Then
+								SyncLock syncThreadFilter
 								For Each xTemp In m_ThreadFilter.SubPackets
 									If xTemp.ToString = sChatId Then
 										m_ThreadFilter.Remove(xTemp)
@@ -143,6 +144,7 @@ ParseEvent:
 								Else
 									m_Session.dbMonitorEnd("UC-CHAT")
 								End If
+								End SyncLock
 							End If
 
 						Case "MF"
@@ -210,12 +212,14 @@ ErrorHandler:
 		If Len(sThreadChatId) = 0 Then
 		Else
 			' A thread already in the filter is skipped, so CHATNEW is raised once per thread.
+			SyncLock syncThreadFilter
 			For Each xThread As dbPacket In m_ThreadFilter.SubPackets
 				If xThread.InnerText = sThreadChatId Then
 					Exit Sub
 				End If
 			Next
 			m_ThreadFilter.Add("ThreadChatId", sThreadChatId)
+			End SyncLock
 			Dim xFields As New dbFields("All,User\Name,User\Photo,OtherUser\Name,OtherUser\Photo")
 			xFields.Add("UserSyncTime", "(select top 1 SyncTime from Chat where (ClassType='MB' or ClassType='MC') and UserId='" & m_Session.User.Id & "')")
 			xFields.Add("ThreadPhoto", "(select top 1 Body from Chat p where (ClassType='MF' and ThreadChatId=Chat.Id) order by SyncTime desc)")
@@ -251,7 +255,9 @@ ErrorHandler:
 			End If
 
 			' Reissued with the whole filter so the new thread joins the existing chat monitor.
+			SyncLock syncThreadFilter
 			Dim xRes As dbResult = m_Session.dbMonitor("CHAT", "UC-CHAT", m_ThreadFilter, New dbEvents("All"), New dbFields("All,User.All"), New dbOptions("InitialValues"))
+			End SyncLock
 		End If
 Finished:
 		Exit Sub
@@ -358,12 +364,12 @@ ErrorHandler:
 					sOtherUser = ""
 				End If
 				If Len(sUser) > 0 Then
-					' Each user id is added to the lookup filter once, so all users are fetched in
-					' a single query below.
-					If InStr(xUsers.OuterXml, sUser) = 0 Then xUsers.Add("Id", sUser)
+					' Each user id is added to the lookup filter once, matched as a whole value, so
+					' all users are fetched in a single query below.
+					If InStr(xUsers.OuterXml, ">" & sUser & "<") = 0 Then xUsers.Add("Id", sUser)
 				End If
 				If Len(sOtherUser) > 0 Then
-					If InStr(xUsers.OuterXml, sOtherUser) = 0 Then xUsers.Add("Id", sOtherUser)
+					If InStr(xUsers.OuterXml, ">" & sOtherUser & "<") = 0 Then xUsers.Add("Id", sOtherUser)
 				End If
 			Next
 			If xUsers.Count > 0 Then

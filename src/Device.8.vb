@@ -77,6 +77,7 @@ HandleErr:
     xFields = New dbFields("All,CreateUser\ShortName,CreateUser\Name")
     oSorts = New dbSorts("Sent", iMaxRows < 0)
 
+    If m_Device Is Nothing Then Return New dbResult("FAILURE", "NOSESSION")
     Filter.Value("UserId") = m_Device.Id
     If m_Session.User IsNot Nothing Then
       Filter.AppendValues("UserId=" & m_Session.User.Id)
@@ -172,7 +173,7 @@ HandleErr:
     If Len(sEntityId) = 0 Then Return New dbResult("FAILURE", "MISSINGPARAMETER")
 
     ' A thread is deleted as every message with that ThreadMessageId, limited to the session user
-    ' and this device. Any other sType leaves the result as Nothing.
+    ' and this device. Any other sType is not supported.
     If UCase(sType) = "THREAD" Then
       oFilter = New dbFilter()
       oFilter.Add("ThreadMessageId", sEntityId)
@@ -182,6 +183,8 @@ HandleErr:
       Delete = m_Session.dbDelete("MESSAGE", oFilter)
     ElseIf UCase(sType) = "MESSAGE" Then
       Delete = m_Session.dbDelete("MESSAGE", New dbFilter("Id", sEntityId))
+    Else
+      Delete = New dbResult("FAILURE", "COMMANDNOTSUPPORTED")
     End If
 
     Exit Function
@@ -199,14 +202,15 @@ HandleErr:
       xValues.Value("Id") = ""
       If Len(sEntityId) > 0 Then
         m_Session.dbSet("CONNECTION", New dbFilter("Id", sEntityId), xValues, Nothing, "IGNORE")
+      Else
+        Return New dbResult("FAILURE", "MISSINGPARAMETER")
       End If
     Else
       Return New dbResult("FAILURE", "COMMANDNOTSUPPORTED")
 
     End If
 
-    ' SUCCESS is returned for CONNECTION even when no Id was found and nothing was sent. The dbSet
-    ' result is not checked.
+    ' SUCCESS is returned for CONNECTION once the change is sent; the dbSet result is not checked.
     Return New dbResult("SUCCESS")
 
 HandleErr:
@@ -343,8 +347,8 @@ HandleErr:
     Dim sTelNo As String
     Select Case UCase(sAction)
       Case "SHOWCONTACT"
-        oContactForm = New frmContact
         If Len(sContactId) = 0 Then Return New dbResult("FAILURE", "MISSINGPARAMETER")
+        oContactForm = New frmContact
         oContactForm.m_devUC = Me
         oContactForm.Id = sContactId
         ' AddTel is cleared when opening an existing contact.

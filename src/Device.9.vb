@@ -32,7 +32,7 @@ Partial Public Class Device
 
 ErrorHandler:
         Common.DealError(Err.Description & "  @  CreateThread3")
-        Resume Next
+        Return New dbResult("FAILURE", "UNDERLYING")
     End Function
 
     Public Function CreateThreadFromAnother3(ByVal sNewSubject As String, ByVal sNewSubjectRtf As String, ByVal sThreadId As String) As dbResult Implements IDeviceAll.CreateThreadFromAnother3
@@ -62,7 +62,7 @@ ErrorHandler:
 
 ErrorHandler:
         Common.DealError(Err.Description & "  @  CreateThread3b")
-        Resume Next
+        Return New dbResult("FAILURE", "UNDERLYING")
     End Function
 
     Public Function CreateUserThread3(ByVal sUser As String, ByRef sUserId As String) As dbResult Implements IDeviceAll.CreateUserThread3

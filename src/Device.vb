@@ -41,6 +41,8 @@ Partial Public Class Device
 	''' those.
 	''' </summary>
 	Private Connections(0) As Connection
+	' Locks the connection table; ReDim replaces the array, so its own SyncRoot would change.
+	Private syncConnections As Object = New Object
 	Private m_MinSearchLen As Integer = 6
 
 	Friend m_Branding As UCClient.Interfaces.IBranding = Nothing
@@ -55,6 +57,7 @@ Partial Public Class Device
 	Private m_License As String = ""
 	Private m_Threads As New UCClient.dbPacket
 	Private m_ThreadFilter As New UCClient.dbFilter
+	Private syncThreadFilter As Object = New Object
 	Private m_RingingExts As String = ""
 	Private m_PbxSip As String = ""
 	Private _isVersion3 As Boolean = False
@@ -129,7 +132,7 @@ Partial Public Class Device
 			End If
 		End If
 
-		SyncLock Connections.SyncRoot
+		SyncLock syncConnections
 			For Each vConnection As Connection In Connections
 				If Not vConnection Is Nothing AndAlso Len(vConnection.Id) > 0 Then
 					If vConnection.Id = ConnectionId Then
@@ -168,7 +171,7 @@ LocalError:
 	Function GetConnectionFromHostId(ByVal HostId As String) As Connection
 		On Error GoTo LocalError
 
-		SyncLock Connections.SyncRoot
+		SyncLock syncConnections
 			For Each vConnection As Connection In Connections
 				If Not vConnection Is Nothing AndAlso Len(vConnection.Id) > 0 Then
 					If vConnection.Value("HostId") = HostId Then
@@ -251,7 +254,7 @@ LocalError:
 			On Error GoTo LocalError
 			Dim iCount As Integer = 0
 
-			SyncLock Connections.SyncRoot
+			SyncLock syncConnections
 				For Each vConnection As Connection In Connections
 					If Not vConnection Is Nothing AndAlso Len(vConnection.Id) > 0 Then
 						iCount = iCount + 1
@@ -274,7 +277,7 @@ LocalError:
 			On Error GoTo LocalError
 			Dim iCount As Integer = 0
 
-			SyncLock Connections.SyncRoot
+			SyncLock syncConnections
 				For Each vConnection As Connection In Connections
 					If vConnection Is Nothing Then Continue For
 					If Len(vConnection.Id) > 0 Then
@@ -403,8 +406,8 @@ LocalError:
 		' On a single-device setup, going on-hook sends a CONNECTIONREMOVE for each valid call
 		' before the STATEUPDATE. The host therefore sees the calls removed before the new state,
 		' and each removal gets its own event number.
-		If sDeviceState = "ONHOOK" AndAlso Not m_MultiDev AndAlso UBound(Connections) > 0 Then
-			SyncLock Connections.SyncRoot
+		If m_State = "ONHOOK" AndAlso Not m_MultiDev AndAlso UBound(Connections) > 0 Then
+			SyncLock syncConnections
 				For Each vConnection As Connection In Connections
 					If vConnection Is Nothing OrElse Not vConnection.Valid Then Continue For
 

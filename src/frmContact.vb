@@ -305,7 +305,8 @@ Hell:
                 ' With this tag, Save only closes the form, so Device and User entries are never
                 ' written back.
                 btnSave.Tag = "Close"
-                Tabs.TabPages.RemoveAt(1)
+                ' Load has already removed the History tab without the OtherHistory policy.
+                If Tabs.TabPages.Count > 1 Then Tabs.TabPages.RemoveAt(1)
 
             Case "COMPANY"
 
@@ -378,17 +379,23 @@ Hell:
             If result.Success Then
                 Values.Value("Id") = result.Packet.Id
                 m_devUC.PostEvent("CONTACTUPDATE", Values)
+            Else
+                MsgBox(result.ErrorText)
+                Exit Sub
             End If
         Else
             Dim result As dbResult = m_devUC.m_Session.dbSet("COMPANY",
                New dbFilter("Id", Me.Id),
                Values, New dbOptions("CanCreate"))
 
-            ' CONTACTUPDATE is posted only when a row really changed. The form closes either way,
-            ' and a failed save shows nothing.
+            ' CONTACTUPDATE is posted only when a row really changed. A failed save shows its
+            ' error and keeps the form open with the edits.
             If result.Success And result.Value("RowsAffected", 0) > 0 Then
                 Values.Value("Id") = Me.Id
                 m_devUC.PostEvent("CONTACTUPDATE", Values)
+            ElseIf Not result.Success Then
+                MsgBox(result.ErrorText)
+                Exit Sub
             End If
         End If
 
@@ -405,8 +412,8 @@ Hell:
         If MsgBox(m_devUC.QT("Are you sure you want to delete?", False, "", ""), MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2, gAppDisplayName) = MsgBoxResult.Yes Then
             Dim result As dbResult = m_devUC.m_Session.dbDelete("COMPANY",
                New dbFilter("Id", Me.Id))
-            ' CONTACTREMOVE is posted without checking the delete result.
-            m_devUC.PostEvent("CONTACTREMOVE", New dbPacket("Packet", "Id=" & Me.Id))
+            ' CONTACTREMOVE is posted only when the delete succeeded.
+            If result.Success Then m_devUC.PostEvent("CONTACTREMOVE", New dbPacket("Packet", "Id=" & Me.Id))
             Me.Close()
         End If
         Exit Sub
@@ -518,6 +525,8 @@ Hell:
         Dim rowHeightCall As Integer = 28
         Dim rowHeightDetail As Integer = 22
         Dim topDate As Date = #1/1/1999#
+        ' Without the host's translation, the texts, dates and durations are shown untranslated.
+        Dim Translator As Translation = If(m_devUC.m_Translate, New Translation)
 
         Dim styleHeading As New DataGridViewCellStyle(Me.grdCalls.DefaultCellStyle)
 
@@ -546,7 +555,7 @@ Hell:
             ' A bold heading row is inserted each time the local date changes. For example, calls
             ' on two days give two headings, each followed by that day's calls.
             If topDate <> dStart2.Date Then
-                Dim sDate As String = m_devUC.m_Translate.TranslateDateTime(dStart2, True)
+                Dim sDate As String = Translator.TranslateDateTime(dStart2, True)
                 index = Me.grdCalls.Rows.Add(My.Resources.TreeOpen, My.Resources.Blank1, sDate)
                 Me.grdCalls.Rows(index).Height = rowHeightCall
                 Me.grdCalls.Rows(index).DefaultCellStyle = styleHeading
@@ -575,14 +584,14 @@ Hell:
                     sDirection = IIf(bMissed, "No ans", "Int")
             End Select
             index = 0
-            sDirectionColumn = m_devUC.m_Translate.Translate(sDirection)
+            sDirectionColumn = Translator.Translate(sDirection)
             ' Val of a missing value gives 0.
             Dim duration As Integer = Val(entity.Value("DurationTotal"))
             Dim totalduration As Integer = Val(entity.Value("CallHistory\DurationTotal"))
             If totalduration > 0 AndAlso totalduration <> duration Then
-                sActivity = m_devUC.m_Translate.TranslateDuration(duration, 1, True) & " (" & m_devUC.m_Translate.TranslateDuration(totalduration, 1, True) & ")"
+                sActivity = Translator.TranslateDuration(duration, 1, True) & " (" & Translator.TranslateDuration(totalduration, 1, True) & ")"
             Else
-                sActivity = (m_devUC.m_Translate.TranslateDuration(duration, 2, True))
+                sActivity = (Translator.TranslateDuration(duration, 2, True))
             End If
 
             entity.Value("DialTel") = entity.Value("CallHistory\" & sDirectionType & "Tel")
@@ -606,7 +615,7 @@ Hell:
                                              entity.Value("CallHistory\CallerTel") & "  " & entity.Value("CallerContact\Name"),
                                              entity.Value("CallHistory\CalledTel") & "  " & entity.Value("CalledContact\Name"),
                                              sDirectionColumn,
- m_devUC.m_Translate.TranslateDuration(Val(entity.Value("CallHistory\DurationTotal",
+ Translator.TranslateDuration(Val(entity.Value("CallHistory\DurationTotal",
                                                         entity.Value("DurationTotal"))), 2, True))
             End If
             lastId = entity.Value("CallHistoryId")

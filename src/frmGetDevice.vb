@@ -44,7 +44,8 @@ Err_Renamed:
 
     Private Sub OK_Button_Click(sender As Object, e As System.EventArgs) Handles OK_Button.Click
       On Error GoTo Err_Renamed
-        My.Computer.Registry.CurrentUser.SetValue("UC\Device", setDeviceAddress.Text)
+        ' Only the typed extension is saved; the device list leaves the saved one as it is.
+        If setDeviceAddress.Visible Then My.Computer.Registry.CurrentUser.SetValue("UC\Device", setDeviceAddress.Text)
         Close()
         Exit Sub
 Err_Renamed: 

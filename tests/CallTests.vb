@@ -35,6 +35,11 @@ Public Class CallTests
             Dim Second As String = h.Named("CONNECTIONUPDATE").Last().Id
             h.Device.Deflect(Second, "202")
             Assert.Contains(h.Named("CONNECTIONREMOVE"), Function(e) e.Id = Second)
+            ' A call in the slot of the deflected call gets its own start and counts as missed.
+            b.Dial("200")
+            Dim Third As dbPacket = h.Named("CONNECTIONUPDATE").Last()
+            Assert.NotEqual("", Third.Value("Start"))
+            Assert.Equal("1", Third.Value("Missed"))
             Assert.Equal("NOENTITY", h.Device.Answer("nosuch").Value("ErrorCode"))
             Assert.Equal("MISSINGPARAMETER", h.Device.Deflect("", "202").Value("ErrorCode"))
         End Using

@@ -100,6 +100,17 @@ Public Class FormTests
             Assert.Equal("Close", TextOf(Card(), "btnSave"))
             Card().Close()
             Assert.Equal("MISSINGPARAMETER", h.Device.DoAction("SHOWCONTACT", "").Value("ErrorCode"))
+            ' Without the OtherHistory policy the card has no History tab, and a device's card
+            ' opens without an error.
+            Dim Errors As New IO.StringWriter, StdErr As IO.TextWriter = Console.Error
+            Console.SetError(Errors)
+            Using b As Harness = Harness.Ben()
+                b.Device.DoAction("SHOWCONTACT", "D201")
+                Assert.Equal(1, Harness.Find(Of TabControl)(Card(), "Tabs").TabCount)
+                Card().Close()
+            End Using
+            Console.SetError(StdErr)
+            Assert.DoesNotContain("frmContact", Errors.ToString())
             Assert.Equal("COMMANDNOTSUPPORTED", h.Device.DoAction("EDIT", "K1").Value("ErrorCode"))
         End Using
     End Sub
@@ -132,6 +143,20 @@ Public Class FormTests
             h.Device.DoAction("SHOWCONTACT", "K1")
             Assert.Equal("#Deleted", TextOf(Card(), "txtName"))
             Card().Close()
+
+            ' A save the server refuses shows its error and keeps the card open with the edits.
+            h.Device.DoAction("SHOWCONTACT", "C1")
+            Dim Edited As Form = Card()
+            Harness.Find(Of TextBox)(Edited, "txtNotes").Text = "Closed Mondays"
+            Server.Load(Harness.DataFile)
+            Harness.Drive("MessageBoxForm", Function(m)
+                                                m.Controls.OfType(Of Button).First().PerformClick()
+                                                Return True
+                                            End Function)
+            Harness.Find(Of Button)(Edited, "btnSave").PerformClick()
+            Assert.True(Edited.Visible)
+            Assert.Equal("Closed Mondays", TextOf(Edited, "txtNotes"))
+            Edited.Close()
         End Using
     End Sub
 
@@ -155,14 +180,18 @@ Public Class FormTests
     <Fact>
     Public Sub ContactCardListsTheCallsOfItsNumbers()
         Using h As New Harness
-            h.Device.DoAction("SHOWCONTACT", "K1")
-            Dim f As Form = Card()
-            Dim Tabs As TabControl = Harness.Find(Of TabControl)(f, "Tabs")
-            Tabs.SelectedIndex = 1
-            Dim Grid As DataGridView = Harness.Find(Of DataGridView)(f, "grdCalls")
-            Assert.Equal(2, Grid.Rows.Count)
-            Assert.Equal("0891234568", Grid.Rows(1).Cells(3).Value)
-            f.Close()
+            ' Also without the host's translation.
+            For Each Translate As Translation In {New Translation, Nothing}
+                h.Device.SetProperty("TRANSLATION", Translate)
+                h.Device.DoAction("SHOWCONTACT", "K1")
+                Dim f As Form = Card()
+                Dim Tabs As TabControl = Harness.Find(Of TabControl)(f, "Tabs")
+                Tabs.SelectedIndex = 1
+                Dim Grid As DataGridView = Harness.Find(Of DataGridView)(f, "grdCalls")
+                Assert.Equal(2, Grid.Rows.Count)
+                Assert.Equal("0891234568", Grid.Rows(1).Cells(3).Value)
+                f.Close()
+            Next
         End Using
     End Sub
 End Class

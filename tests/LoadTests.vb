@@ -61,6 +61,7 @@ Public Class LoadTests
     <Fact>
     Public Sub SeveralDevicesWithOneShortNameOfferAChoiceAndAPrefixPicksOne()
         Server.Load(Harness.DataFile)
+        My.Computer.Registry.CurrentUser.SetValue("UC\Device", "201")
         Dim Choices As Integer = 0
         Harness.Drive("frmGetDevice", Function(f)
                                           Dim Choice As ComboBox = Harness.Find(Of ComboBox)(f, "cmbDeviceAddress")
@@ -72,6 +73,8 @@ Public Class LoadTests
             Assert.Equal("D905", CType(h.Device.GetProperty("DATA"), dbPacket).Id)
             Assert.Equal(2, Choices)
         End Using
+        ' A choice from the list leaves the extension saved from the text box.
+        Assert.Equal("201", My.Computer.Registry.CurrentUser.GetValue("UC\Device"))
         Using h As New Harness("Server=localhost,User=ben,Password=secret,Device=abc-205")
             Assert.Equal("D205", CType(h.Device.GetProperty("DATA"), dbPacket).Id)
         End Using
@@ -90,7 +93,7 @@ Public Class LoadTests
 
             ' Going on-hook clears the calls the device still shows.
             Dim Id As String = h.Dial("0891234567")
-            Other.dbSet("DEVICE", New dbFilter("Id", "D200"), New dbValues("State=ONHOOK"))
+            Other.dbSet("DEVICE", New dbFilter("Id", "D200"), New dbValues("State=OnHook"))
             Assert.Contains(h.Named("CONNECTIONREMOVE"), Function(e) e.Id = Id)
             Assert.Equal(0, h.Device.ConnectionsCount)
 

@@ -23,8 +23,10 @@ Public Class MessageTests
     <Fact, Trait("Version", "3")>
     Public Sub CallHistoryUnderV3CarriesTheUsersNames()
         Using h As New Harness
+            ' A later call from a user whose id holds U2 comes first.
+            Harness.Connect("ben").dbCreate("CONNECTIONHISTORY", New dbValues("DeviceId=D200,Start=2026-12-14T10:00:00,Direction=I,CallerContact\ClassType=CU,CallerContact\ForeignId=U21"))
             Dim Calls As dbResult = h.Device.GetCalls(New dbFilter("Direction", "I"), 10, 1)
-            Assert.Equal("Ben Kurz", Calls.Entities.Single().Value("CallerContact\User\Name"))
+            Assert.Equal("Ben Kurz", Calls.Entities.Item("H1").Value("CallerContact\User\Name"))
         End Using
     End Sub
 
