@@ -177,12 +177,12 @@ ErrorHandler:
             sUserId = oItem.Value("ThreadChat\UserId")
             sOtherUserId = oItem.Value("ThreadChat\OtherUserId")
             If Len(sUserId) > 0 Then
-                If InStr(fFilter.OuterXml, sUserId) = 0 Then
+                If InStr(fFilter.OuterXml, ">" & sUserId & "<") = 0 Then
                     fFilter.Add("Id", sUserId)
                 End If
             End If
             If Len(sOtherUserId) > 0 Then
-                If InStr(fFilter.OuterXml, sOtherUserId) = 0 Then
+                If InStr(fFilter.OuterXml, ">" & sOtherUserId & "<") = 0 Then
                     fFilter.Add("Id", sOtherUserId)
                 End If
             End If
