@@ -12,7 +12,7 @@ Partial Public Class Device
 
 #Region "IDevice"
 	Public Overridable Function GetProperty(sProperty As String) As Object Implements UCClient.Interfaces.IDevice.GetProperty
-		On Error GoTo ERROR_Renamed
+		On Error GoTo ErrorHandler
 		' The key is the text before the first colon, so "ICON16:x" selects ICON16. Case Else
 		' still passes the whole string with its suffix.
 		Select Case UCase(Left(sProperty, InStr(sProperty & ":", ":") - 1))
@@ -184,13 +184,13 @@ Partial Public Class Device
 
 ' Errors are passed to DealError and execution resumes at the next statement, so a failed case can
 ' return Nothing or a partly built packet.
-ERROR_Renamed:
+ErrorHandler:
 
 		Call DealError(Err.Description & " @ GetProperty")
 		Resume Next
 	End Function
 	Public Overridable Sub SetProperty(sProperty As String, value As Object) Implements UCClient.Interfaces.IDevice.SetProperty
-		On Error GoTo ERROR_Renamed
+		On Error GoTo ErrorHandler
 
 		Select Case UCase(sProperty)
 			Case "SESSION"
@@ -249,7 +249,7 @@ ERROR_Renamed:
 		End Select
 		Exit Sub
 
-ERROR_Renamed:
+ErrorHandler:
 
 		Call DealError(Err.Description & " @ SetProperty")
 		Resume Next
@@ -258,7 +258,7 @@ ERROR_Renamed:
 
 #Region "Contacts"
 	Public Function GetPeer(sId As String) As UCClient.dbPacket
-		On Error GoTo ERROR_Renamed
+		On Error GoTo ErrorHandler
 
 		Dim sIdType As String
 		Dim res As UCClient.dbResult
@@ -299,12 +299,12 @@ ERROR_Renamed:
 
 		Return packet
 
-ERROR_Renamed:
+ErrorHandler:
 		Call DealError(Err.Description & " @ GetPeer")
 		Resume Next
 	End Function
 	Public Function GetPeers(Filter As dbPacket) As dbPacket
-		On Error GoTo ERROR_Renamed
+		On Error GoTo ErrorHandler
 
 		Dim res As UCClient.dbResult = Nothing
 		Dim ents As UCClient.dbPacket = New UCClient.dbPacket("Peers")
@@ -383,7 +383,7 @@ ERROR_Renamed:
 
 		Return ents
 
-ERROR_Renamed:
+ErrorHandler:
 
 		Call DealError(Err.Description & " @ GetPeers")
 		Resume Next
@@ -391,7 +391,7 @@ ERROR_Renamed:
 	End Function
 
 	Public Function GetHeldConnectionId(sConsultId As String) As String
-		On Error GoTo ERROR_Renamed
+		On Error GoTo ErrorHandler
 
 		If Len(sConsultId) = 0 Then Return Nothing
 
@@ -410,7 +410,7 @@ ERROR_Renamed:
 		If oConn Is Nothing Then Return ""
 		Return oConn.Id
 
-ERROR_Renamed:
+ErrorHandler:
 		Call DealError(Err.Description & "  @  devUC.GetHeldConnectionId")
 		Resume Next
 	End Function

@@ -4,16 +4,16 @@ Imports UCClient
 Friend Class frmConfig
 
 	Private Sub frmConfig_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
-	    On Error GoTo Err_Renamed
+	    On Error GoTo ErrHandler
         ConfigControl1.SetValues(devCommon.ConfigTemp)
         Exit Sub
-Err_Renamed: 
+ErrHandler: 
         Common.DealError(Err.Description & " @ devUC.frmConfig.Form_Load")
         Resume Next
     End Sub
 	
 	Private Sub OK_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles OK.Click
-		On Error GoTo Err_Renamed
+		On Error GoTo ErrHandler
         ' Only OK writes back, so Cancel leaves devCommon.ConfigTemp as it was loaded.
         devCommon.ConfigTemp = ConfigControl1.GetValues
         ' This must come after the assignment above, which would otherwise replace this value with
@@ -23,17 +23,17 @@ Err_Renamed:
         Me.DialogResult = Windows.Forms.DialogResult.OK
 		Me.Close()
 		Exit Sub
-Err_Renamed: 
+ErrHandler: 
         Common.DealError(Err.Description & " @ devUC.frmConfig.OK_Click")
         Resume Next
     End Sub
 
 	Private Sub cancel_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles Cancel.Click
-		On Error GoTo Err_Renamed
+		On Error GoTo ErrHandler
 		Me.DialogResult = Windows.Forms.DialogResult.Cancel
 		Me.Close()
 		Exit Sub
-Err_Renamed: 
+ErrHandler: 
         Common.DealError(Err.Description & " @ devUC.frmConfig.Cancel_Click")
         Resume Next
     End Sub

@@ -6,18 +6,18 @@ Public Class frmGetDevice
     ''' returns the text once the dialog closes.
     ''' </summary>
     Public Function AttemptConfigure() As String
-      On Error GoTo Err_Renamed
+      On Error GoTo ErrHandler
         setDeviceAddress.Text = CStr(My.Computer.Registry.CurrentUser.GetValue("UC\Device", ""))
         setDeviceAddress.Visible = True
         ShowDlg()
         Return setDeviceAddress.Text
-Err_Renamed: 
+ErrHandler: 
         Common.DealError(Err.Description & " @ frmGetDevice.AttemptConfigure")
       Resume Next
     End Function
 
     Public Function AttemptConfigure(ByVal sDevice As String, ByVal xOptions As UCClient.dbPacket) As String
-      On Error GoTo Err_Renamed
+      On Error GoTo ErrHandler
         cmbDeviceAddress.Items.Clear()
         cmbDeviceAddress.Visible = True
 
@@ -37,24 +37,24 @@ Err_Renamed:
         If cmbDeviceAddress.SelectedIndex = -1 Then Return ""
 
         Return CStr(cmbDeviceAddress.SelectedItem("NewShortName"))
-Err_Renamed: 
+ErrHandler: 
         Common.DealError(Err.Description & " @ frmGetDevice.AttemptConfigure2")
       Resume Next
     End Function
 
     Private Sub OK_Button_Click(sender As Object, e As System.EventArgs) Handles OK_Button.Click
-      On Error GoTo Err_Renamed
+      On Error GoTo ErrHandler
         ' Only the typed extension is saved; the device list leaves the saved one as it is.
         If setDeviceAddress.Visible Then My.Computer.Registry.CurrentUser.SetValue("UC\Device", setDeviceAddress.Text)
         Close()
         Exit Sub
-Err_Renamed: 
+ErrHandler: 
         Common.DealError(Err.Description & " @ frmGetDevice.OK_Click")
       Resume Next
     End Sub
 
     Public Sub ShowDlg()
-      On Error GoTo Err_Renamed
+      On Error GoTo ErrHandler
         If Device.frmInvoke IsNot Nothing Then
             If Device.frmInvoke.InvokeRequired Then
                 ' Invoke blocks until the dialog closes on the form's thread, so callers can read
@@ -65,7 +65,7 @@ Err_Renamed:
         End If
         ShowDialog()
         Exit Sub
-Err_Renamed: 
+ErrHandler: 
         Common.DealError(Err.Description & " @ frmGetDevice.ShowDlg")
       Resume Next
     End Sub
