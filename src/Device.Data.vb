@@ -314,11 +314,11 @@ HandleErr:
     On Error GoTo HandleErr
 
     Dim oConnection As Connection
-    Dim sCalledNo As String = ""
+    Dim sConnectionId As String = ""
 
     If Len(sState) = 0 Then Return ""
 
-    oConnection = GetConnection(sCalledNo, sState)
+    oConnection = GetConnection(sConnectionId, sState)
 
     If oConnection Is Nothing Then Return ""
 

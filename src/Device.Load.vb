@@ -380,16 +380,16 @@ Final:
             Case Else
                 Icon = "telephone32"
         End Select
-        Dim TestImage = Nothing
+        Dim Picture = Nothing
         If Len(Icon) = 0 Then Return My.Resources.Blank1
 
         ' Branding images take precedence; otherwise the embedded resource is used, with spaces
         ' removed from the name.
-        Dim bms As IBranding = GetProperty("BRANDING")
-        If bms IsNot Nothing Then TestImage = bms.GetImage(Icon, Nothing)
-        If TestImage IsNot Nothing Then Return DirectCast(TestImage, Bitmap)
+        Dim Branding As IBranding = GetProperty("BRANDING")
+        If Branding IsNot Nothing Then Picture = Branding.GetImage(Icon, Nothing)
+        If Picture IsNot Nothing Then Return DirectCast(Picture, Bitmap)
 
-        TestImage = My.Resources.ResourceManager.GetObject(Replace(Icon, " ", ""))
-        Return DirectCast(TestImage, Bitmap)
+        Picture = My.Resources.ResourceManager.GetObject(Replace(Icon, " ", ""))
+        Return DirectCast(Picture, Bitmap)
     End Function
 End Class

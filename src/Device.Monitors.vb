@@ -97,41 +97,41 @@ ParseEvent:
 					Case "UPDATE"
 				 End Select
 
-				Dim xTemp2 As dbPacket = xPacket.SubPacket("Values")
-				If Not xTemp2 Is Nothing AndAlso xTemp2.Valid Then
-					Dim sChatId As String = xTemp2.Value("ThreadChatId")
-					Dim xTemp1 As dbPacket = m_Threads.SubPacket("!" & sChatId)
-					Select Case UCase(xTemp2.Value("ClassType").ToString)
+				Dim xChat As dbPacket = xPacket.SubPacket("Values")
+				If Not xChat Is Nothing AndAlso xChat.Valid Then
+					Dim sChatId As String = xChat.Value("ThreadChatId")
+					Dim xThread As dbPacket = m_Threads.SubPacket("!" & sChatId)
+					Select Case UCase(xChat.Value("ClassType").ToString)
 						Case "MA", "MB"
 							' Title change
 							Dim sChanges As String = xPacket.Value("Values\Changes")
 							' Only a change to Body counts as a new subject. Other MA/MB updates
 							' raise nothing.
 							If InStr( sChanges, "Body", CompareMethod.Text ) > 0 Then
-								xTemp2.Value("Cause") = "NEWSUBJECT"
-								xTemp2.Value("OldSubject") = xTemp1.Value("Body")
-								xTemp1.Value("Body") = xPacket.Value("Values\Body")
-								If xPacket.HasValue("Values\BodyRTF") Then xTemp1.Value("BodyRTF") = xPacket.Value("Values\BodyRTF")
+								xChat.Value("Cause") = "NEWSUBJECT"
+								xChat.Value("OldSubject") = xThread.Value("Body")
+								xThread.Value("Body") = xPacket.Value("Values\Body")
+								If xPacket.HasValue("Values\BodyRTF") Then xThread.Value("BodyRTF") = xPacket.Value("Values\BodyRTF")
 							Else
 								Exit Sub
 							End If
 						Case "MC"
 							' Add admin
 							If Not bNew Then Exit Sub
-							xTemp2.Value("Cause") = "NEWADMIN"
+							xChat.Value("Cause") = "NEWADMIN"
 
 						Case "MD"
 							' Add user
 							If Not bNew Then Exit Sub
-							xTemp2.Value("Cause") = "NEWMEMBER"
+							xChat.Value("Cause") = "NEWMEMBER"
 
 						Case "ME"
 							' remove user
-							xTemp2.Value("Cause") = "PREVIOUSMEMBER"
+							xChat.Value("Cause") = "PREVIOUSMEMBER"
 							' When the session user leaves, the chat is dropped from the filter.
 							' The monitor is reissued with the remaining chats, or ended when none
 							' remain.
-							If xTemp2.Value("UserId") = m_Session.User.Id Then
+							If xChat.Value("UserId") = m_Session.User.Id Then
 								SyncLock syncThreadFilter
 								For Each xTemp In m_ThreadFilter.SubPackets
 									If xTemp.ToString = sChatId Then
@@ -149,27 +149,27 @@ ParseEvent:
 
 						Case "MF"
 							' photo change
-							xTemp2.Value("Cause") = "NEWPHOTO"
-							xTemp1.Value("ThreadPhoto") = xTemp2.Value("Body")
+							xChat.Value("Cause") = "NEWPHOTO"
+							xThread.Value("ThreadPhoto") = xChat.Value("Body")
 
 						Case "MN"
 							' name change
-							xTemp2.Value("Cause") = "NEWINFO"
+							xChat.Value("Cause") = "NEWINFO"
 
 						Case "MM"
 							' Send message
-							xTemp2.Value("Cause") = "NEWMESSAGE"
+							xChat.Value("Cause") = "NEWMESSAGE"
 
 						Case "MO"
-							xTemp2.Value("Cause") = "NEWFILE"
+							xChat.Value("Cause") = "NEWFILE"
 
 						Case "MP"
-							xTemp2.Value("Cause") = "NEWPICTURE"
+							xChat.Value("Cause") = "NEWPICTURE"
 
 					End Select
 					' The cached thread record rides along with every chat event.
-					xTemp2.SubPacket("ThreadChat", True) = xTemp1
-					PostEvent("CHATUPDATE", xTemp2)
+					xChat.SubPacket("ThreadChat", True) = xThread
+					PostEvent("CHATUPDATE", xChat)
 				End If
 
 			Case "UC-MESSAGES"
@@ -332,11 +332,11 @@ ErrorHandler:
 
 	Public Function GetCalls(ByVal Filter As UCClient.dbPacket, ByVal iMaxRows As Integer, ByVal iPageNo As Integer) As UCClient.dbResult Implements IDeviceAll.GetCalls
 		On Error GoTo ErrorHandler
-		Dim sSQL, sUser, sOtherUser As String
+		Dim sTable, sUser, sOtherUser As String
 		Dim xFields As dbFields = Nothing
 		Dim xSorts As dbSorts = New dbSorts("Start", True)
 		Dim xOptions As dbOptions = New dbOptions("MaxRows=" & iMaxRows & ",PageNo=" & iPageNo)
-		Dim xCalls, xSession As dbResult
+		Dim xCalls, xUserResult As dbResult
 		Dim xOtherEntity, xEntity As dbPacket
 
 		If m_Device Is Nothing Then Return New dbResult("FAILURE", "NOSESSION")
@@ -344,11 +344,11 @@ ErrorHandler:
 		' The caller's filter is narrowed. DeviceId is then overwritten, so results are always
 		' limited to this device.
 		Filter.Remove("All")
-		sSQL = "CONNECTIONHISTORY"
+		sTable = "CONNECTIONHISTORY"
 	 xFields = New dbFields("Start,Direction,DurationTotal,ContactTel,CallHistoryId,CallerContact\Id,CallerContact\Name,CallerContact\ClassType,CallerContact\ForeignId,CalledContact\Id,CalledContact\Name,CalledContact\ClassType,CalledContact\ForeignId,CallHistory\CallerTel,CallHistory\CalledTel,CallHistory\Missed,CallHistory\Recorded,CallHistory\Trunk,CallHistory\DurationTotal")
 		Filter.Value("DeviceId") = m_Device.Id
 		xOptions.Value("Timeout") = "15000"
-		xCalls = m_Session.dbGet(sSQL, New dbFilter(Filter), xFields, xSorts, xOptions)
+		xCalls = m_Session.dbGet(sTable, New dbFilter(Filter), xFields, xSorts, xOptions)
 		If _isVersion3 Then
 			' need to populate user names for connected users
 			Dim xUsers As New dbFilter
@@ -374,17 +374,17 @@ ErrorHandler:
 			Next
 			If xUsers.Count > 0 Then
 				xFields = New dbFields("Id,ShortName,Name,CurrentTel,Photo")
-				xSession = m_Session.dbGet("USER", New dbFilter(xUsers), xFields)
+				xUserResult = m_Session.dbGet("USER", New dbFilter(xUsers), xFields)
 				For Each xEntity In xCalls.Entities
 					If xEntity.Value("CallerContact\ClassType") = "CU" Then
 						sUser = xEntity.Value("CallerContact\ForeignId", "x")
-						xOtherEntity = xSession.Entities.Item(sUser)
+						xOtherEntity = xUserResult.Entities.Item(sUser)
 						' If the user was not returned, Nothing is assigned.
 						xEntity.SubPacket("CallerContact\User", True) = xOtherEntity?.Clone("User")
 					End If
 					If xEntity.Value("CalledContact\ClassType") = "CU" Then
 						sOtherUser = xEntity.Value("CalledContact\ForeignId", "x")
-						xOtherEntity = xSession.Entities.Item(sOtherUser)
+						xOtherEntity = xUserResult.Entities.Item(sOtherUser)
 						xEntity.SubPacket("CalledContact\User", True) = xOtherEntity?.Clone("User")
 					End If
 				Next

@@ -396,15 +396,15 @@ ErrorHandler:
 		If Len(sConsultId) = 0 Then Return Nothing
 
 		Dim oConn As Connection
-		Dim sCallerId As String = ""
+		Dim sConnectionId As String = ""
 		Dim sState As String = "HeldXfer"
-		' Both lookups pass an empty first argument. The second argument falls back from
-		' "HeldXfer" to "Held". sConsultId is only checked for being empty.
-		oConn = GetConnection(sCallerId, sState)
+		' Both lookups pass an empty connection id. The state falls back from "HeldXfer" to
+		' "Held". sConsultId is only checked for being empty.
+		oConn = GetConnection(sConnectionId, sState)
 		If oConn Is Nothing Then
-			sState = ""
-			sCallerId = "Held"
-			oConn = GetConnection(sState, sCallerId)
+			sConnectionId = ""
+			sState = "Held"
+			oConn = GetConnection(sConnectionId, sState)
 		End If
 		' No held connection gives "", while an empty sConsultId gives Nothing.
 		If oConn Is Nothing Then Return ""

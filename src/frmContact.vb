@@ -550,17 +550,17 @@ Hell:
         Dim img As Bitmap
         For Each entity As dbPacket In Packet.SubPackets
             Dim dStart = CType(entity.Value("Start", "00:00:00"), Date)
-            Dim dStart2 = dStart.ToLocalTime
+            Dim dLocalStart = dStart.ToLocalTime
 
             ' A bold heading row is inserted each time the local date changes. For example, calls
             ' on two days give two headings, each followed by that day's calls.
-            If topDate <> dStart2.Date Then
-                Dim sDate As String = Translator.TranslateDateTime(dStart2, True)
+            If topDate <> dLocalStart.Date Then
+                Dim sDate As String = Translator.TranslateDateTime(dLocalStart, True)
                 index = Me.grdCalls.Rows.Add(My.Resources.TreeOpen, My.Resources.Blank1, sDate)
                 Me.grdCalls.Rows(index).Height = rowHeightCall
                 Me.grdCalls.Rows(index).DefaultCellStyle = styleHeading
                 Me.grdCalls.Rows(index).Tag = New dbValues("Open=Y")
-                topDate = dStart2.Date
+                topDate = dLocalStart.Date
                 lastId = "#"
             End If
 
@@ -610,7 +610,7 @@ Hell:
             Else
                 index = Me.grdCalls.Rows.Add(img,
             IIf(bHasRec, My.Resources.Recording, My.Resources.Blank1),
-                                             NiceDateTime(dStart2.TimeOfDay, False),
+                                             NiceDateTime(dLocalStart.TimeOfDay, False),
                                              entity.Value("ContactTel"),
                                              entity.Value("CallHistory\CallerTel") & "  " & entity.Value("CallerContact\Name"),
                                              entity.Value("CallHistory\CalledTel") & "  " & entity.Value("CalledContact\Name"),
