@@ -13,9 +13,6 @@ Partial Public Class Device
     Dim DoSearchCaller As Boolean
     Dim DoSearchCalled As Boolean
 
-    Dim snInvalidNumber As String = "ONHOOK"
-
-
     If Len(HostId) = 0 Then Exit Sub
 
     If Vars Is Nothing Then Vars = New dbPacket

@@ -256,7 +256,7 @@ ErrorHandler:
 
 			' Reissued with the whole filter so the new thread joins the existing chat monitor.
 			SyncLock syncThreadFilter
-			Dim xRes As dbResult = m_Session.dbMonitor("CHAT", "UC-CHAT", m_ThreadFilter, New dbEvents("All"), New dbFields("All,User.All"), New dbOptions("InitialValues"))
+			m_Session.dbMonitor("CHAT", "UC-CHAT", m_ThreadFilter, New dbEvents("All"), New dbFields("All,User.All"), New dbOptions("InitialValues"))
 			End SyncLock
 		End If
 Finished:

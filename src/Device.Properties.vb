@@ -5,10 +5,6 @@ Imports System.Windows.Forms
 
 Partial Public Class Device
 	Implements UCClient.Interfaces.IDevice
-#Region "Members"
-#End Region
-
-
 
 #Region "IDevice"
 	Public Overridable Function GetProperty(sProperty As String) As Object Implements UCClient.Interfaces.IDevice.GetProperty

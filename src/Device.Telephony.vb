@@ -526,7 +526,7 @@ localError:
         Select Case UCase(sCommand)
             Case "MAKECALL", "FASTCALL", "FEATURE", "RESET", "PICKUP", "AGENTLOGIN", "AGENTLOGOUT", "AGENTSTATE"
                 Packet.Value("Entity") = "DEVICE"
-                Packet.Value("Id") = CType(m_Device, dbPacket).Id
+                Packet.Value("Id") = m_Device.Id
 
             Case "CREATEANDSEND", "SEND"
                 Packet.Value("Entity") = "MESSAGE"
