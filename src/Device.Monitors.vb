@@ -1,4 +1,4 @@
-Imports UCClient.[Interfaces]
+Imports UCClient.Interfaces
 Imports UCClient
 
 Partial Public Class Device

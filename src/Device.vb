@@ -119,16 +119,15 @@ Partial Public Class Device
 		' fits State".
 		If ConnectionId = "*" Then ConnectionId = ""
 
-		Dim Guid1 As System.Guid
+		Dim ParsedGuid As System.Guid
 		Dim Vars As UCClient.dbPacket
 
 		' A 32-character id is tried as an undashed GUID and rewritten in the dashed form
 		' Guid.ToString gives, so it can match ids stored that way; other ids are compared as they
 		' are.
 		If Len(ConnectionId) = 32 Then
-			Guid1 = New System.Guid
-			If System.Guid.TryParse(ConnectionId, Guid1) Then
-				ConnectionId = Guid1.ToString
+			If System.Guid.TryParse(ConnectionId, ParsedGuid) Then
+				ConnectionId = ParsedGuid.ToString
 			End If
 		End If
 
@@ -178,7 +177,7 @@ LocalError:
 						HostId = vConnection.Id
 						Dim Vars As UCClient.dbPacket = vConnection.Clone
 						AddCallActions(Vars)
-						Return New Connection(Vars.Clone)
+						Return New Connection(Vars)
 					End If
 				End If
 			Next vConnection
